@@ -206,7 +206,16 @@ static int copyFile(const char *from, const char *to)
     return (fclose(out) == 0) && ok;
 }
 
-typedef struct { char from[8192], to[8192]; } SAVE_JOB;
+/* Called on the save's thread when it ends, with the file name as given and the save's status. */
+typedef uint32_t (*SAVE_CALLBACK)(SK_DV_IMAGE_DATA_CONF *, SK_DV_IMAGE_FILE_CONF *, const char *, uint32_t, void *);
+
+typedef struct {
+    char from[8192], to[8192], name[8192];
+    SK_DV_IMAGE_DATA_CONF data;
+    SK_DV_IMAGE_FILE_CONF file;
+    SAVE_CALLBACK callback;
+    void *parameter;
+} SAVE_JOB;
 
 /* Finds the face image of the current sheet and the target path with '/' for '\'. */
 static uint32_t prepareSave(uint32_t h, const SK_DV_IMAGE_DATA_CONF *pConf, const char *strFilename, SAVE_JOB *job)
@@ -233,7 +242,8 @@ uint32_t SkDv_SaveImageData(uint32_t h, SK_DV_IMAGE_DATA_CONF *pImageDataConf, S
 static void *saveThread(void *arg)
 {
     SAVE_JOB *job = arg;
-    copyFile(job->from, job->to);
+    uint32_t status = copyFile(job->from, job->to) ? SKIO_STS_SUCCESS : SKIO_STS_EXECUTE_ERR;
+    if (job->callback) job->callback(&job->data, &job->file, job->name, status, job->parameter);
     free(job);
     pthread_mutex_lock(&saveLock);
     savesRunning--;
@@ -242,18 +252,19 @@ static void *saveThread(void *arg)
     return NULL;
 }
 
-/*
- * The same copy on a background thread. The callback arrives as a 32-bit value, which cannot hold
- * a function pointer here, so it is not called.
- */
+/* The same copy on a background thread, which then calls fnSaveImageCallback with lpParameter. */
 uint32_t SkDv_SaveImageDataThread(uint32_t h, SK_DV_IMAGE_DATA_CONF *pImageDataConf, SK_DV_IMAGE_FILE_CONF *pImageFileConf,
-                                  const char *strFilename, uint32_t fnSaveImageCallback, uint32_t *lpParameter)
+                                  const char *strFilename, SAVE_CALLBACK fnSaveImageCallback, void *lpParameter)
 {
     pthread_t thread;
     SAVE_JOB *job = malloc(sizeof *job);
-    (void)pImageFileConf; (void)fnSaveImageCallback; (void)lpParameter;
     uint32_t status = job ? prepareSave(h, pImageDataConf, strFilename, job) : SKIO_STS_EXECUTE_ERR;
     if (status != SKIO_STS_SUCCESS) { free(job); return status; }
+    snprintf(job->name, sizeof job->name, "%s", strFilename);
+    job->data = *pImageDataConf;
+    job->file = *pImageFileConf;
+    job->callback = fnSaveImageCallback;
+    job->parameter = lpParameter;
     pthread_mutex_lock(&saveLock);
     savesRunning++;
     pthread_mutex_unlock(&saveLock);

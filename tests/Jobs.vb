@@ -4,9 +4,9 @@
 Public Class Jobs
 
     Const Empty = "ホッパが空になりました｡"
-    Const Front1 = "3,0,0,0,2" & vbLf & "0,1,0,0,9"
+    Const Front1 = "0,0,3,0,2" & vbLf & "0,1,0,0,9"
     Const Back1 = "1,2,3,4,5,6"
-    Const Grid1 = "   ,01,02,03,04,05," & vbLf & "001,03,00,00,00,02," & vbLf & "002,00,01,00,00,09," & vbLf & vbLf
+    Const Grid1 = "   ,01,02,03,04,05," & vbLf & "001,00,00,03,00,02," & vbLf & "002,00,01,00,00,09," & vbLf & vbLf
     Const Grid2 = "   ,01,02,03,04,05,06," & vbLf & "001,01,02,03,04,05,06," & vbLf & vbLf
 
     <Fact>
@@ -80,6 +80,10 @@ Public Class Jobs
     <Fact>
     Public Sub ImagesSavesBothFacesInTheBackground()
         Assert.DoesNotContain("MarkData", MarksAndImages("B_IMAGE_ONLY_M"))
+        ' A back image that can't be read fails on the save's thread, and its callback reports it.
+        Dim hopper = MakeHopper({"front.bmp", "BM"})
+        Directory.CreateDirectory(Path.Combine(hopper, "s1", "back.bmp"))
+        Assert.Equal({Empty, "マルチスレッド保存 エラー (0x20210001)"}, Click("B_IMAGE_ONLY_M", hopper).Messages)
     End Sub
 
     <Fact>
@@ -90,6 +94,11 @@ Public Class Jobs
     <Fact>
     Public Sub MarksAndImagesReadsBothWithBackgroundSaves()
         Assert.StartsWith("[Data]" & vbLf & MarkText & "[ImageData]", MarksAndImages("B_MARK_AND_IMAGE_M"))
+        ' Sheet 2's back grid overflows the buffer; the run still waits for sheet 1's failed save and reports it.
+        Dim hopper = MakeHopper({"front.bmp", "BM"}, {"back.csv", String.Join(",", Enumerable.Repeat("0", 7442))})
+        Directory.CreateDirectory(Path.Combine(hopper, "s1", "back.bmp"))
+        Assert.Equal({"SkDv_ReqFeedMarkSheet エラー (0x20210004)", "マルチスレッド保存 エラー (0x20210001)"},
+                     Click("B_MARK_AND_IMAGE_M", hopper).Messages)
     End Sub
 
     <Fact>

@@ -37,10 +37,9 @@ Public Class Rules
     End Sub
 
     <Fact>
-    Public Sub OutputMarkDataWritesAGridOnlyForMarkedWideSheets()
+    Public Sub OutputMarkDataWritesAGridOnlyForWideSheets()
         Dim form As New Sk_Dv_Sample.Sk_Dv_Sample()
         Dim info As New Sk_Dv_Sample.SkDvSr3500Prm.SK_DV_MARK_INFO With {.iRows = 2, .iColumns = 5}
-        Assert.Equal(vbCrLf, form.OutputMarkData(info, {0, 1, 1, 1, 1, 1, 1, 1, 1, 1}))
         Assert.Equal("   ,01,02,03,04,05," & vbCrLf & "001,07,00,00,00,00," & vbCrLf & "002,00,00,12,00,00," & vbCrLf & vbCrLf,
                      form.OutputMarkData(info, {7, 0, 0, 0, 0, 0, 0, 12, 0, 0}))
         info.iColumns = 4

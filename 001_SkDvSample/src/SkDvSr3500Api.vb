@@ -37,7 +37,7 @@ Public Module SkDvSr3500Api
     Public Declare Function SkDv_ReqGetMarks Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger, ByVal iFace As UInteger, ByRef pMarkInfo As SK_DV_MARK_INFO, ByRef pMarks As Byte, ByRef piBufSize As UInteger) As UInteger
     Public Declare Function SkDv_GetFormSize Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger, ByRef pSizeForm As SIZE) As UInteger
     Public Declare Function SkDv_SaveImageData Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger, ByRef pImageDataConf As SK_DV_IMAGE_DATA_CONF, ByRef pImageFileConf As SK_DV_IMAGE_FILE_CONF, ByVal strFilename As String) As UInteger
-    Public Declare Function SkDv_SaveImageDataThread Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger, ByRef pImageDataConf As SK_DV_IMAGE_DATA_CONF, ByRef pImageFileConf As SK_DV_IMAGE_FILE_CONF, ByVal strFilename As String, ByVal fnSaveImageCallback As UInteger, ByRef lpParameter As UInteger) As UInteger
+    Public Declare Function SkDv_SaveImageDataThread Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger, ByRef pImageDataConf As SK_DV_IMAGE_DATA_CONF, ByRef pImageFileConf As SK_DV_IMAGE_FILE_CONF, ByVal strFilename As String, ByVal fnSaveImageCallback As SaveimageCallbackDelegate, ByRef lpParameter As UInteger) As UInteger
     Public Declare Function SkDv_IsThreadRunning Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger) As UInteger
     Public Declare Function SkDv_CreateImage Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger, ByRef pImageDataConf As SK_DV_IMAGE_DATA_CONF, ByRef ppImageData As Object) As UInteger
     Public Declare Function SkDv_DestroyImage Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger, ByRef pImageData As UInteger) As UInteger

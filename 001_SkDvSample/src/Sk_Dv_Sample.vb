@@ -651,7 +651,7 @@ ENDCANCEL:
             sImagePathF = String.Format("{0}\ImageF_{1}.bmp", sFolderPath, sTime)
 
             '表面イメージデータを紙幣原票から取得しファイルに保存する
-            Dwstatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathF, pSaveimageCallback(Image, ImageFile, sImagePathF, Dwstatus, ThreadNo), 0)
+            Dwstatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathF, pSaveimageCallback, ThreadNo)
             If Dwstatus <> 0 Then
                 Call ErrorMessage("SkDv_SaveImageDataThread(Front)", Dwstatus)
                 Exit Do
@@ -660,7 +660,7 @@ ENDCANCEL:
             sImagePathB = String.Format("{0}\ImageB_{1}.bmp", sFolderPath, sTime)
             '裏面イメージデータを紙幣原票から取得しファイルに保存する
 
-            Dwstatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathB, pSaveimageCallback(Image, ImageFile, sImagePathB, Dwstatus, ThreadNo), 0)
+            Dwstatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathB, pSaveimageCallback, ThreadNo)
             If Dwstatus <> 0 Then
                 Call ErrorMessage("SkDv_SaveImageDataThread(Back)", Dwstatus)
                 Exit Do
@@ -684,10 +684,12 @@ ENDCANCEL:
             ThreadEnd = SkDv_IsThreadRunning(hSkDevice)
             System.Threading.Thread.Sleep(100)
         Loop
+        ' The saves' threads call the delegate until they end, so it is kept alive until then.
+        GC.KeepAlive(pSaveimageCallback)
 
-        ' A non-zero ThreadNo is reported together with the last status left from the loop.
+        ' The callback leaves the first failed save's status in ThreadNo.
         If 0 <> ThreadNo Then
-            Call ErrorMessage("マルチスレッド保存", Dwstatus)
+            Call ErrorMessage("マルチスレッド保存", ThreadNo)
         Else
         End If
 
@@ -1064,7 +1066,7 @@ ENDCANCEL:
                 dwStatus = SkDv_ReqGetMarks(hSkDevice, 1, MarkInfo, pMark(0), nDataLen)
                 If (dwStatus <> 0) Then
                     Call ErrorMessage("SkDv_ReqFeedMarkSheet", dwStatus)
-                    GoTo ENDCANCEL
+                    Exit Do
                 End If
                 'マークデータをテキストバッファに出力する
                 sSaveBuffer = sSaveBuffer & OutputMarkData(MarkInfo, pMark)
@@ -1094,7 +1096,7 @@ ENDCANCEL:
             sImagePathF = String.Format("{0}\ImageF_{1}.bmp", sFolderPath, sTime)
 
             '表面イメージデータを紙幣原票から取得しファイルに保存する
-            dwStatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathF, pSaveimageCallback(Image, ImageFile, sImagePathF, dwStatus, dwThreadNo), 0)
+            dwStatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathF, pSaveimageCallback, dwThreadNo)
             If dwStatus <> 0 Then
                 Call ErrorMessage("SkDv_SaveImageDataThread(Front)", dwStatus)
                 Exit Do
@@ -1104,7 +1106,7 @@ ENDCANCEL:
             sImagePathB = String.Format("{0}\ImageB_{1}.bmp", sFolderPath, sTime)
             '裏面イメージデータを紙幣原票から取得しファイルに保存する
 
-            dwStatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathB, pSaveimageCallback(Image, ImageFile, sImagePathB, dwStatus, dwThreadNo), 0)
+            dwStatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathB, pSaveimageCallback, dwThreadNo)
             If dwStatus <> 0 Then
                 Call ErrorMessage("SkDv_SaveImageDataThread(Back)", dwStatus)
                 Exit Do
@@ -1130,9 +1132,11 @@ ENDCANCEL:
             ThreadEnd = SkDv_IsThreadRunning(hSkDevice)
             System.Threading.Thread.Sleep(100)
         Loop
+        ' The saves' threads call the delegate until they end, so it is kept alive until then.
+        GC.KeepAlive(pSaveimageCallback)
 
         If 0 <> dwThreadNo Then
-            Call ErrorMessage("マルチスレッド保存", dwStatus)
+            Call ErrorMessage("マルチスレッド保存", dwThreadNo)
         Else
         End If
 
@@ -1199,9 +1203,9 @@ ENDCANCEL:
         Dim nMark As Integer
         Dim sOutputData As String = Nothing
 
-        ' The grid is written only when the first mark byte is non-zero and there are more than 4
-        ' columns. Otherwise only the trailing blank line is returned.
-        If (0 <> pszMarks(0) And 4 < MarkInfo.iColumns) Then
+        ' The grid is written only when there is a mark buffer and more than 4 columns. Otherwise
+        ' only the trailing blank line is returned.
+        If (pszMarks IsNot Nothing And 4 < MarkInfo.iColumns) Then
             sOutputData = "   ,"
 
             ' The header row starts with a blank cell over the row numbers, then 01, 02, and so on
