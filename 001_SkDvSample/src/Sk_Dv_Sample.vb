@@ -350,7 +350,6 @@ ENDCANCEL:
     Private Sub B_IMAGE_ONLY_S_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles B_IMAGE_ONLY_S.Click
 
         Dim hSkDevice As UInt32 = 0
-        Dim DeviceInfo As New SK_DEVICE_INFO
         Dim Info As New SK_DV_SR3500_INFO
         Dim Mode As New SK_DV_SR3500_MODE
         Dim dwStatus As UInt32
@@ -358,21 +357,13 @@ ENDCANCEL:
         Dim Image As New SK_DV_IMAGE_DATA_CONF
         Dim ImageFile As New SK_DV_IMAGE_FILE_CONF
 
-        Dim MarkConf As New SK_DV_SR3500MARK_CONF
-
         Dim ImgConf As New SK_DV_SR3500IMG_CONF
-        Dim sStorageFilePath As String = Nothing
         Dim sImagePathF As String = Nothing
         Dim sImagePathB As String = Nothing
 
         Dim sFolderPath As String = 0
         Dim sTime As String = 0
         Dim sSaveBuffer As String = 0
-        Dim bPrinterUse As Boolean      'プリンタを使用するならtrue
-        Dim bBarCodeReaderUse As Boolean     'バーコードリーダユニットを使用するならtrue
-
-        Dim iRet As Integer             'OMR関数返値
-
 
         '読取装置をリクエストする
         dwStatus = SkDv_OpenSingle(hSkDevice)
@@ -404,7 +395,6 @@ ENDCANCEL:
         End If
 
         '動作モードの設定値を設定する
-        MarkConf.iColumns = 0
         dwStatus = SkDv_SetMode(hSkDevice, Mode)
         If dwStatus <> 0 Then
             Call ErrorMessage("SkDv_SetMode", dwStatus)
@@ -523,7 +513,6 @@ ENDCANCEL:
         ' Starts True so the wait loop after the feed loop polls the device at least once.
         Dim ThreadEnd As Boolean = True
 
-        Dim DeviceInfo As New SK_DEVICE_INFO
         Dim Info As New SK_DV_SR3500_INFO
         Dim Mode As New SK_DV_SR3500_MODE
         Dim Dwstatus As UInt32 = 0
@@ -531,21 +520,14 @@ ENDCANCEL:
         Dim Image As New SK_DV_IMAGE_DATA_CONF
         Dim ImageFile As New SK_DV_IMAGE_FILE_CONF
 
-        Dim MarkConf As New SK_DV_SR3500MARK_CONF
-        Dim MarkInfo As New SK_DV_MARK_INFO
-
         Dim ImgConf As New SK_DV_SR3500IMG_CONF
-        Dim sStorageFilePath As String = Nothing
         Dim sImagePathF As String = Nothing
         Dim sImagePathB As String = Nothing
 
         Dim sFolderPath As String = 0
         Dim sTime As String = 0
         Dim sSaveBuffer As String = 0
-        Dim bPrinterUse As Boolean      'プリンタを使用するならtrue
-        Dim bBarCodeReaderUse As Boolean     'バーコードリーダユニットを使用するならtrue
         Dim ThreadNo As UInt32 = 0
-        Dim iRet As Integer             'OMR関数返値
 
         '  デリゲート。
         Dim pSaveimageCallback As SaveimageCallbackDelegate
@@ -581,7 +563,6 @@ ENDCANCEL:
         End If
 
         '動作モードの設定値を設定する
-        MarkConf.iColumns = 0
         Dwstatus = SkDv_SetMode(hSkDevice, Mode)
         If Dwstatus <> 0 Then
             Call ErrorMessage("SkDv_SetMode", Dwstatus)
@@ -713,7 +694,6 @@ ENDCANCEL:
     Private Sub B_MARK_AND_IMAGE_S_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles B_MARK_AND_IMAGE_S.Click
 
         Dim hSkDevice As UInt32 = 0
-        Dim Options As New SK_DEVICE_INFO
         Dim Info As New SK_DV_SR3500_INFO
         Dim Mode As New SK_DV_SR3500_MODE
         Dim dwStatus As UInt32
@@ -728,14 +708,12 @@ ENDCANCEL:
         Dim pMark(7440) As Byte
 
         Dim ImgConf As New SK_DV_SR3500IMG_CONF
-        Dim sStorageFilePath As String = Nothing
         Dim sImagePathF As String = Nothing
         Dim sImagePathB As String = Nothing
 
         Dim sFolderPath As String = 0
         Dim sTime As String = 0
         Dim sSaveBuffer As String = 0
-
 
         '読取装置をリクエストする
         dwStatus = SkDv_OpenSingle(hSkDevice)
@@ -922,7 +900,6 @@ ENDCANCEL:
         Dim hSkDevice As UInt32 = 0
         Dim ThreadEnd As Boolean = True
 
-        Dim Options As New SK_DEVICE_INFO
         Dim Info As New SK_DV_SR3500_INFO
         Dim Mode As New SK_DV_SR3500_MODE
         Dim dwStatus As UInt32
@@ -937,7 +914,6 @@ ENDCANCEL:
         Dim pMark(7440) As Byte
 
         Dim ImgConf As New SK_DV_SR3500IMG_CONF
-        Dim sStorageFilePath As String = Nothing
         Dim sImagePathF As String = Nothing
         Dim sImagePathB As String = Nothing
 
