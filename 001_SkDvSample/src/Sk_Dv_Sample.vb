@@ -361,9 +361,9 @@ ENDCANCEL:
         Dim sImagePathF As String = Nothing
         Dim sImagePathB As String = Nothing
 
-        Dim sFolderPath As String = 0
-        Dim sTime As String = 0
-        Dim sSaveBuffer As String = 0
+        Dim sFolderPath As String = Nothing
+        Dim sTime As String = Nothing
+        Dim sSaveBuffer As String = Nothing
 
         '読取装置をリクエストする
         dwStatus = SkDv_OpenSingle(hSkDevice)
@@ -509,7 +509,7 @@ ENDCANCEL:
     ''' </summary>
     Private Sub B_IMAGE_ONLY_M_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles B_IMAGE_ONLY_M.Click
 
-        Dim hSkDevice As UInt32 = 0L
+        Dim hSkDevice As UInt32 = 0
         ' Starts True so the wait loop after the feed loop polls the device at least once.
         Dim ThreadEnd As Boolean = True
 
@@ -524,9 +524,9 @@ ENDCANCEL:
         Dim sImagePathF As String = Nothing
         Dim sImagePathB As String = Nothing
 
-        Dim sFolderPath As String = 0
-        Dim sTime As String = 0
-        Dim sSaveBuffer As String = 0
+        Dim sFolderPath As String = Nothing
+        Dim sTime As String = Nothing
+        Dim sSaveBuffer As String = Nothing
         Dim ThreadNo As UInt32 = 0
 
         '  デリゲート。
@@ -711,9 +711,9 @@ ENDCANCEL:
         Dim sImagePathF As String = Nothing
         Dim sImagePathB As String = Nothing
 
-        Dim sFolderPath As String = 0
-        Dim sTime As String = 0
-        Dim sSaveBuffer As String = 0
+        Dim sFolderPath As String = Nothing
+        Dim sTime As String = Nothing
+        Dim sSaveBuffer As String = Nothing
 
         '読取装置をリクエストする
         dwStatus = SkDv_OpenSingle(hSkDevice)
@@ -917,9 +917,9 @@ ENDCANCEL:
         Dim sImagePathF As String = Nothing
         Dim sImagePathB As String = Nothing
 
-        Dim sFolderPath As String = 0
-        Dim sTime As String = 0
-        Dim sSaveBuffer As String = 0
+        Dim sFolderPath As String = Nothing
+        Dim sTime As String = Nothing
+        Dim sSaveBuffer As String = Nothing
 
         '  デリゲート。
         Dim pSaveimageCallback As SaveimageCallbackDelegate
