@@ -50,8 +50,8 @@ Public Class Sk_Dv_Sample
         Dim iRet As Integer             'OMR関数返値
 
         ' The check boxes are read once here; changing them during a run has no effect.
-        bPrinterUse = IIf(Me.CHECK_PRINT.Checked = True, True, False)
-        bBarCodeReaderUse = IIf(Me.CHECK_BARCODE.Checked = True, True, False)
+        bPrinterUse = Me.CHECK_PRINT.Checked
+        bBarCodeReaderUse = Me.CHECK_BARCODE.Checked
 
 
         '読取装置をリクエストする
@@ -124,29 +124,29 @@ Public Class Sk_Dv_Sample
             ' OMR_ calls report success as 1, not 0, and the error code comes from
             ' OMR_GetLastError. This is the opposite of the SkDv_ convention.
             If iRet <> 1 Then
-                Call ErrorMessage("OMR_SetBarcodeReaderUnit", CType(OMR_GetLastError(), Integer))
+                Call ErrorMessage("OMR_SetBarcodeReaderUnit", OMR_GetLastError())
                 GoTo ENDCANCEL
             End If
 
             iRet = OMR_SetBarCodeArea(OmrArea(0))
             If iRet <> 1 Then
-                Call ErrorMessage("OMR_SetBarCodeArea", CType(OMR_GetLastError(), Integer))
+                Call ErrorMessage("OMR_SetBarCodeArea", OMR_GetLastError())
                 GoTo ENDCANCEL
             End If
             iRet = OMR_SetBarCodeReadType(15)
             If iRet <> 1 Then
-                Call ErrorMessage("OMR_SetBarCodeReadType", CType(OMR_GetLastError(), Integer))
+                Call ErrorMessage("OMR_SetBarCodeReadType", OMR_GetLastError())
                 GoTo ENDCANCEL
             End If
 
             iRet = OMR_SetBarCodeCheckDigit("a"c, 0)
             If iRet <> 1 Then
-                Call ErrorMessage("OMR_SetBarCodeCheckDigit", CType(OMR_GetLastError(), Integer))
+                Call ErrorMessage("OMR_SetBarCodeCheckDigit", OMR_GetLastError())
                 GoTo ENDCANCEL
             End If
             iRet = OMR_SetBarCodeOption("d"c, 34)
             If iRet <> 1 Then
-                Call ErrorMessage("OMR_SetBarCodeOption", CType(OMR_GetLastError(), Integer))
+                Call ErrorMessage("OMR_SetBarCodeOption", OMR_GetLastError())
                 GoTo ENDCANCEL
             End If
 
@@ -165,41 +165,41 @@ Public Class Sk_Dv_Sample
             'プリンターの使用を設定する
             iRet = OMR_SetPrinterUnit(1)
             If iRet <> 1 Then
-                Call ErrorMessage("OMR_SetPrinterUnit", CType(OMR_GetLastError(), Integer))
+                Call ErrorMessage("OMR_SetPrinterUnit", OMR_GetLastError())
                 GoTo ENDCANCEL
             End If
 
             '印字モードを設定する　正常通常印字
             iRet = OMR_SetPrintMode(1)
             If iRet <> 1 Then
-                Call ErrorMessage("OMR_SetPrintMode", CType(OMR_GetLastError(), Integer))
+                Call ErrorMessage("OMR_SetPrintMode", OMR_GetLastError())
                 GoTo ENDCANCEL
             End If
             '印字開始位置を設定する
             iRet = OMR_SetPrintPosition(0)
             If iRet <> 1 Then
-                Call ErrorMessage("OMR_SetPrintPosition", CType(OMR_GetLastError(), Integer))
+                Call ErrorMessage("OMR_SetPrintPosition", OMR_GetLastError())
                 GoTo ENDCANCEL
             End If
 
             '印字角度を設定する
             iRet = OMR_SetPrintAngle(1)
             If iRet <> 1 Then
-                Call ErrorMessage("OMR_SetPrintAngle", CType(OMR_GetLastError(), Integer))
+                Call ErrorMessage("OMR_SetPrintAngle", OMR_GetLastError())
                 GoTo ENDCANCEL
             End If
 
             '文字サイズを設定する
             iRet = OMR_SetPrintFontSize(32)
             If iRet <> 1 Then
-                Call ErrorMessage("OMR_SetPrintFontSize", CType(OMR_GetLastError(), Integer))
+                Call ErrorMessage("OMR_SetPrintFontSize", OMR_GetLastError())
                 GoTo ENDCANCEL
             End If
 
             '文字ピッチを設定する
             iRet = OMR_SetPrintFontPitch(8)
             If iRet <> 1 Then
-                Call ErrorMessage("OMR_SetPrintFontPitch", CType(OMR_GetLastError(), Integer))
+                Call ErrorMessage("OMR_SetPrintFontPitch", OMR_GetLastError())
                 GoTo ENDCANCEL
             End If
 
@@ -267,7 +267,7 @@ Public Class Sk_Dv_Sample
                 'バーコードリーダユニットから読取り件数を取得する
                 iRet = OMR_GetBarcodeInfo(nReadCount, nErrCount)
                 If iRet <> 1 Then
-                    Call ErrorMessage("OMR_GetBarcodeInfo", CType(OMR_GetLastError(), Integer))
+                    Call ErrorMessage("OMR_GetBarcodeInfo", OMR_GetLastError())
                     GoTo ENDCANCEL
 
                 End If
@@ -287,7 +287,7 @@ Public Class Sk_Dv_Sample
                         cbBarcodeDataLen(i) = 256
                         iRet = OMR_GetBarcodeData(i + 1, pBarcodeType(i), cbBarcodeDataLen(i), pBarcodeData(i, 0))
                         If iRet <> 1 Then
-                            Call ErrorMessage("OMR_GetBarcodeData", CType(OMR_GetLastError(), Integer))
+                            Call ErrorMessage("OMR_GetBarcodeData", OMR_GetLastError())
                             GoTo ENDCANCEL
                         End If
                     Next
@@ -301,22 +301,22 @@ Public Class Sk_Dv_Sample
                 'データの印字とパラメータの設定 改行は無視されてます。
                 iRet = OMR_SetPrintString(1, "TORVONEX ")
                 If iRet <> 1 Then
-                    Call ErrorMessage("OMR_SetPrintString", CType(OMR_GetLastError(), Integer))
+                    Call ErrorMessage("OMR_SetPrintString", OMR_GetLastError())
                     GoTo ENDCANCEL
                 End If
                 iRet = OMR_SetPrintString(2, "PRINT ")
                 If iRet <> 1 Then
-                    Call ErrorMessage("OMR_SetPrintString", CType(OMR_GetLastError(), Integer))
+                    Call ErrorMessage("OMR_SetPrintString", OMR_GetLastError())
                     GoTo ENDCANCEL
                 End If
                 iRet = OMR_SetPrintString(3, "SANPLE ")
                 If iRet <> 1 Then
-                    Call ErrorMessage("OMR_SetPrintString", CType(OMR_GetLastError(), Integer))
+                    Call ErrorMessage("OMR_SetPrintString", OMR_GetLastError())
                     GoTo ENDCANCEL
                 End If
                 iRet = OMR_SetPrintOrder(1, 2, 3)
                 If iRet <> 1 Then
-                    Call ErrorMessage("OMR_SetPrintOrder", CType(OMR_GetLastError(), Integer))
+                    Call ErrorMessage("OMR_SetPrintOrder", OMR_GetLastError())
                     GoTo ENDCANCEL
                 End If
             End If
@@ -1272,7 +1272,7 @@ ENDCANCEL:
         ' 17 digits down to milliseconds, so file names sort in time order as text.
         pstrTime = Time.ToString("yyyyMMddHHmmssfff")
         'Fileフォルダのパスを取得する
-        pstrFolderPath = My.Application.Info.DirectoryPath.ToString
+        pstrFolderPath = My.Application.Info.DirectoryPath
 
     End Sub
 
