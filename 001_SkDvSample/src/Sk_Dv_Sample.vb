@@ -671,7 +671,6 @@ ENDCANCEL:
         ' The callback leaves the first failed save's status in ThreadNo.
         If 0 <> ThreadNo Then
             Call ErrorMessage("マルチスレッド保存", ThreadNo)
-        Else
         End If
 
 ENDCANCEL:
@@ -1113,7 +1112,6 @@ ENDCANCEL:
 
         If 0 <> dwThreadNo Then
             Call ErrorMessage("マルチスレッド保存", dwThreadNo)
-        Else
         End If
 
 ENDCANCEL:
@@ -1142,8 +1140,7 @@ ENDCANCEL:
               System.Windows.Forms.MessageBoxButtons.YesNo, _
               System.Windows.Forms.MessageBoxIcon.Information)
 
-        ' 6 is the value of DialogResult.Yes.
-        If 6 = iRet Then 'の場合には OK 又は Yes を押された事になります。
+        If System.Windows.Forms.DialogResult.Yes = iRet Then 'の場合には OK 又は Yes を押された事になります。
             Me.Close()
         End If
 
