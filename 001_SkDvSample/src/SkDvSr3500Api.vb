@@ -17,7 +17,7 @@ Public Module SkDvSr3500Api
     Public Declare Function SkDv_OpenWithOmrapi Lib "SkDvSr3500Img.dll" (ByRef SkDvHandle As UInteger) As UInteger
     Public Declare Function SkDv_Close Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger) As UInteger
     Public Declare Function SkDv_ReqInit Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger) As UInteger
-    Public Declare Function SkDv_GetInfo Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger, ByRef SK_DV_SR3500_INFO As SK_DV_SR3500_INFO) As UInteger
+    Public Declare Function SkDv_GetInfo Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger, ByRef pDvInfo As SK_DV_SR3500_INFO) As UInteger
     Public Declare Function SkDv_GetMode Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger, ByRef pDvMode As SK_DV_SR3500_MODE) As UInteger
     Public Declare Function SkDv_SetMode Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger, ByRef pDvMode As SK_DV_SR3500_MODE) As UInteger
     Public Declare Function SkDv_GetMarkConf Lib "SkDvSr3500Img.dll" (ByVal SkDvHandle As UInteger, ByRef pDvMarkConf As SK_DV_SR3500MARK_CONF) As UInteger

@@ -511,7 +511,7 @@ ENDCANCEL:
 
         Dim hSkDevice As UInt32 = 0
         ' Starts True so the wait loop after the feed loop polls the device at least once.
-        Dim ThreadEnd As Boolean = True
+        Dim ThreadRunning As Boolean = True
 
         Dim Info As New SK_DV_SR3500_INFO
         Dim Mode As New SK_DV_SR3500_MODE
@@ -527,7 +527,7 @@ ENDCANCEL:
         Dim sFolderPath As String = Nothing
         Dim sTime As String = Nothing
         Dim sSaveBuffer As String = Nothing
-        Dim ThreadNo As UInt32 = 0
+        Dim dwSaveStatus As UInt32 = 0
 
         '  デリゲート。
         Dim pSaveimageCallback As SaveimageCallbackDelegate
@@ -632,7 +632,7 @@ ENDCANCEL:
             sImagePathF = String.Format("{0}\ImageF_{1}.bmp", sFolderPath, sTime)
 
             '表面イメージデータを紙幣原票から取得しファイルに保存する
-            Dwstatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathF, pSaveimageCallback, ThreadNo)
+            Dwstatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathF, pSaveimageCallback, dwSaveStatus)
             If Dwstatus <> 0 Then
                 Call ErrorMessage("SkDv_SaveImageDataThread(Front)", Dwstatus)
                 Exit Do
@@ -641,7 +641,7 @@ ENDCANCEL:
             sImagePathB = String.Format("{0}\ImageB_{1}.bmp", sFolderPath, sTime)
             '裏面イメージデータを紙幣原票から取得しファイルに保存する
 
-            Dwstatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathB, pSaveimageCallback, ThreadNo)
+            Dwstatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathB, pSaveimageCallback, dwSaveStatus)
             If Dwstatus <> 0 Then
                 Call ErrorMessage("SkDv_SaveImageDataThread(Back)", Dwstatus)
                 Exit Do
@@ -659,18 +659,18 @@ ENDCANCEL:
 
         ' Polls every 100 ms until no save thread is running, blocking the form meanwhile. It must
         ' finish before SkDv_Close, because the saves were started against this handle.
-        Do While ThreadEnd = True
+        Do While ThreadRunning = True
             ''マルチスレッド保存
 
-            ThreadEnd = SkDv_IsThreadRunning(hSkDevice)
+            ThreadRunning = SkDv_IsThreadRunning(hSkDevice)
             System.Threading.Thread.Sleep(100)
         Loop
         ' The saves' threads call the delegate until they end, so it is kept alive until then.
         GC.KeepAlive(pSaveimageCallback)
 
-        ' The callback leaves the first failed save's status in ThreadNo.
-        If 0 <> ThreadNo Then
-            Call ErrorMessage("マルチスレッド保存", ThreadNo)
+        ' The callback leaves the first failed save's status in dwSaveStatus.
+        If 0 <> dwSaveStatus Then
+            Call ErrorMessage("マルチスレッド保存", dwSaveStatus)
         End If
 
 ENDCANCEL:
@@ -897,7 +897,7 @@ ENDCANCEL:
     Private Sub B_MARK_AND_IMAGE_M_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles B_MARK_AND_IMAGE_M.Click
 
         Dim hSkDevice As UInt32 = 0
-        Dim ThreadEnd As Boolean = True
+        Dim ThreadRunning As Boolean = True
 
         Dim Info As New SK_DV_SR3500_INFO
         Dim Mode As New SK_DV_SR3500_MODE
@@ -922,7 +922,7 @@ ENDCANCEL:
 
         '  デリゲート。
         Dim pSaveimageCallback As SaveimageCallbackDelegate
-        Dim dwThreadNo As UInt32 = 0
+        Dim dwSaveStatus As UInt32 = 0
 
         pSaveimageCallback = AddressOf SaveimageCallback
 
@@ -1071,7 +1071,7 @@ ENDCANCEL:
             sImagePathF = String.Format("{0}\ImageF_{1}.bmp", sFolderPath, sTime)
 
             '表面イメージデータを紙幣原票から取得しファイルに保存する
-            dwStatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathF, pSaveimageCallback, dwThreadNo)
+            dwStatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathF, pSaveimageCallback, dwSaveStatus)
             If dwStatus <> 0 Then
                 Call ErrorMessage("SkDv_SaveImageDataThread(Front)", dwStatus)
                 Exit Do
@@ -1081,7 +1081,7 @@ ENDCANCEL:
             sImagePathB = String.Format("{0}\ImageB_{1}.bmp", sFolderPath, sTime)
             '裏面イメージデータを紙幣原票から取得しファイルに保存する
 
-            dwStatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathB, pSaveimageCallback, dwThreadNo)
+            dwStatus = SkDv_SaveImageDataThread(hSkDevice, Image, ImageFile, sImagePathB, pSaveimageCallback, dwSaveStatus)
             If dwStatus <> 0 Then
                 Call ErrorMessage("SkDv_SaveImageDataThread(Back)", dwStatus)
                 Exit Do
@@ -1101,17 +1101,17 @@ ENDCANCEL:
 
         ' Polls every 100 ms until no save thread is running. It must finish before SkDv_Close,
         ' because the saves were started against this handle.
-        Do While ThreadEnd = True
+        Do While ThreadRunning = True
             ''マルチスレッド保存
 
-            ThreadEnd = SkDv_IsThreadRunning(hSkDevice)
+            ThreadRunning = SkDv_IsThreadRunning(hSkDevice)
             System.Threading.Thread.Sleep(100)
         Loop
         ' The saves' threads call the delegate until they end, so it is kept alive until then.
         GC.KeepAlive(pSaveimageCallback)
 
-        If 0 <> dwThreadNo Then
-            Call ErrorMessage("マルチスレッド保存", dwThreadNo)
+        If 0 <> dwSaveStatus Then
+            Call ErrorMessage("マルチスレッド保存", dwSaveStatus)
         End If
 
 ENDCANCEL:
